@@ -44,6 +44,7 @@ Public Class Form1
             'Extract the embedded setup file and write it to a temp folder
             Using strmResource As Stream = assem.GetManifestResourceStream(strResourceName)
                 If strmResource Is Nothing Then
+                    Throw New FileNotFoundException("Setup package not found in the assembly", strResourceName)
                 Else
                     strStatus = "Found " & strFileName
                     If File.Exists(tmpFile & strFileName) Then
