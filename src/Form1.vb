@@ -56,7 +56,7 @@ Public Class Form1
                             ' This skips the launch but still reaches bolDone, so the window
                             ' closes.
                             Exit Try
-                    End If
+                        End If
                     End If
                     Using reader As New BinaryReader(strmResource)
                         Dim arrBuffer() As Byte = reader.ReadBytes(CInt(strmResource.Length))
