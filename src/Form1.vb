@@ -39,7 +39,7 @@ Public Class Form1
             strStatus = "Preparing to launch " & strFileName
             Dim strResourceName As String = strNameSpace & "." & strFileName
             ' GetTempPath ends with a backslash, so the file name is appended directly.
-            Dim tmpFile As String = Path.GetTempPath()
+            Dim tmpPath As String = Path.GetTempPath()
 
             'Extract the embedded setup file and write it to a temp folder
             Using strmResource As Stream = assem.GetManifestResourceStream(strResourceName)
@@ -47,10 +47,10 @@ Public Class Form1
                     Throw New FileNotFoundException("Setup package not found in the assembly", strResourceName)
                 Else
                     strStatus = "Found " & strFileName
-                    If File.Exists(tmpFile & strFileName) Then
+                    If File.Exists(tmpPath & strFileName) Then
                         strStatus = "Removing old setup package"
-                        File.Delete(tmpFile & strFileName)
-                        If File.Exists(tmpFile & strFileName) Then
+                        File.Delete(tmpPath & strFileName)
+                        If File.Exists(tmpPath & strFileName) Then
                             strStatus = "Could not remove old setup package"
                             MsgBox("Could not remove old setup package" & vbNewLine & "Please remove manually and relaunch setup", vbExclamation, "Failed to start setup")
                             ' This skips the launch but still reaches bolDone, so the window
@@ -60,7 +60,7 @@ Public Class Form1
                     End If
                     Using reader As New BinaryReader(strmResource)
                         Dim arrBuffer() As Byte = reader.ReadBytes(CInt(strmResource.Length))
-                        Using fs As New FileStream(tmpFile & strFileName, FileMode.Create)
+                        Using fs As New FileStream(tmpPath & strFileName, FileMode.Create)
                             strStatus = "Extracting setup package"
                             Using writer As New BinaryWriter(fs)
                                 writer.Write(arrBuffer)
@@ -72,7 +72,7 @@ Public Class Form1
 
             strStatus = "Launching setup"
             Dim proc As New Process()
-            proc.StartInfo.FileName = tmpFile & strFileName
+            proc.StartInfo.FileName = tmpPath & strFileName
             proc.Start()
         Catch ex As Exception
             MsgBox("An error occurred while starting the setup." & vbNewLine & "Please use the .msi package instead", vbExclamation, "Failed to start setup")
